@@ -35,7 +35,7 @@ Friend Class AddressValidator
         myRequest.RequestXml.Append("<RequestAction>AV</RequestAction>")
         myRequest.RequestXml.Append("</Request>")
         myRequest.RequestXml.Append("<Address>")
-        ' City, state and postal code are inserted as given. The record's ValidateRecord runs
+        ' City, state and postal code are inserted as given. The record's ValidateAddressRecord runs
         ' before this.
         myRequest.RequestXml.Append("<City>" & ValidationRecord.City & "</City>")
         myRequest.RequestXml.Append("<StateProvinceCode>" & ValidationRecord.State & "</StateProvinceCode>")
@@ -67,7 +67,7 @@ Friend Class AddressValidator
         End If
 
         ' initialize the return array (-1 because the array is 0 based)
-        ReDim varAddressValResponse.marAddressChoices(choices.Count - 1)
+        ReDim varAddressValResponse.ADV_ValidationDetails(choices.Count - 1)
         ' If any single choice fails to parse, the whole response fails and the choices array is
         ' emptied. No partial list is returned.
         Try
@@ -78,7 +78,7 @@ Friend Class AddressValidator
             myResponse.IsError = True
             myResponse.TransactionErrorMessage = "ERROR EXTRACTING RESPONSE FROM UPS"
             ' ReDim to -1 leaves an array of length 0, not Nothing.
-            ReDim varAddressValResponse.marAddressChoices(-1)
+            ReDim varAddressValResponse.ADV_ValidationDetails(-1)
         End Try
     End Sub
 
@@ -90,26 +90,26 @@ Friend Class AddressValidator
         ' Check for Address and make sure it exists
         Dim validationDetail As New AddressValidationDetail
         If choice.SelectNodes("./Address/City").Count <> 0 Then
-            validationDetail.mvarCity = choice.SelectSingleNode("./Address/City").InnerText.Trim().ToUpper
+            validationDetail.ADV_City = choice.SelectSingleNode("./Address/City").InnerText.Trim().ToUpper
         End If
 
         If choice.SelectNodes("./Address/StateProvinceCode").Count <> 0 Then
-            validationDetail.mvarState = choice.SelectSingleNode("./Address/StateProvinceCode").InnerText.Trim().ToUpper
+            validationDetail.ADV_State = choice.SelectSingleNode("./Address/StateProvinceCode").InnerText.Trim().ToUpper
         End If
 
         If choice.SelectNodes("./PostalCodeLowEnd").Count <> 0 Then
-            validationDetail.mvarPostalCodeLow = choice.SelectSingleNode("./PostalCodeLowEnd").InnerText.Trim().ToUpper
+            validationDetail.ADV_PostalCodeLow = choice.SelectSingleNode("./PostalCodeLowEnd").InnerText.Trim().ToUpper
         End If
 
         If choice.SelectNodes("./PostalCodeHighEnd").Count <> 0 Then
-            validationDetail.mvarPostalCodeHigh = choice.SelectSingleNode("./PostalCodeHighEnd").InnerText.Trim().ToUpper
+            validationDetail.ADV_PostalCodeHigh = choice.SelectSingleNode("./PostalCodeHighEnd").InnerText.Trim().ToUpper
         End If
 
         If choice.SelectNodes("./Quality").Count <> 0 Then
             ' Rounded to 4 places with banker's rounding, for example 0.987654 becomes 0.9877.
             ' CDec follows the current culture, and text it cannot parse throws into the caller's
             ' Catch.
-            validationDetail.mvarConfidence = Decimal.Round(CDec(choice.SelectSingleNode("./Quality").InnerText.Trim), 4)
+            validationDetail.ADV_Confidence = Decimal.Round(CDec(choice.SelectSingleNode("./Quality").InnerText.Trim), 4)
         End If
         Return validationDetail
     End Function
@@ -133,7 +133,7 @@ Friend Class AddressValidator
         If IsNothing(ValidationRecord) Then
             myRequest.IsError = True
             myRequest.TransactionErrorMessage = "INVALID UPS ADDRESS VALIDATION RECORD"
-        ElseIf Not ValidationRecord.ValidateRecord(myRequest.TransactionErrorMessage) Then
+        ElseIf Not ValidationRecord.ValidateAddressRecord(myRequest.TransactionErrorMessage) Then
             myRequest.IsError = True
         ' Validate credentials
         ElseIf Not mvarCredentialsObject.Validate(myRequest.TransactionErrorMessage) Then
@@ -164,9 +164,9 @@ Friend Class AddressValidator
             FillErrorResponseFromExceptionInGlobalAddressRateObject(myRequest, addressValResponse)
         Else
             ' Only reached when no step set IsError, so XMLResponse holds the parsed reply.
-            addressValResponse.mvarXMLRequest = myRequest.RequestXml.ToString()
-            addressValResponse.mvarXMLResponse = myRequest.XMLResponse.OuterXml
-            addressValResponse.mvarIsSuccess = True
+            addressValResponse.ADV_RequestXML = myRequest.RequestXml.ToString()
+            addressValResponse.ADV_ResponseXML = myRequest.XMLResponse.OuterXml
+            addressValResponse.ADV_TransactionSuccessful = True
             ' Check the return flag
             Call CheckReturnFlagAndAssignConfidence(myRequest, addressValResponse)
         End If
@@ -181,10 +181,10 @@ Friend Class AddressValidator
     ''' </summary>
     Private Sub FillErrorResponseFromExceptionInGlobalAddressRateObject(ByVal myRequest As TransactionContext, ByRef varAddressValidationResponse As AddressValidationResponse)
         varAddressValidationResponse = New AddressValidationResponse
-        varAddressValidationResponse.mvarXMLRequest = myRequest.RequestXml.ToString()
-        varAddressValidationResponse.mvarXMLResponse = myRequest.XMLResponse.OuterXml
-        varAddressValidationResponse.mvarErrorString = myRequest.TransactionErrorMessage
-        varAddressValidationResponse.mvarErrorCode = myRequest.TransactionErrorCode
+        varAddressValidationResponse.ADV_RequestXML = myRequest.RequestXml.ToString()
+        varAddressValidationResponse.ADV_ResponseXML = myRequest.XMLResponse.OuterXml
+        varAddressValidationResponse.ADV_TransactionErrorMessage = myRequest.TransactionErrorMessage
+        varAddressValidationResponse.ADV_TransactionErrorCode = myRequest.TransactionErrorCode
     End Sub
 
     ''' <summary>
@@ -205,7 +205,7 @@ Friend Class AddressValidator
                 Return
             End If
         Next
-        varAddressValidationResponse.mvarIsConfidenceLow = True
+        varAddressValidationResponse.ADV_NeedsCorrectingFlag = True
     End Sub
     ''' <summary>
     ''' Checks if there is an error in the xml response from UPS
@@ -250,7 +250,7 @@ Friend Class AddressValidator
         If myRequest.XMLResponse.SelectSingleNode("//AddressValidationResponse/Response/Error/ErrorSeverity").InnerText.Trim().ToUpper() <> "WARNING" Then
             Return
         End If
-        varAddressValidationResponse.mvarReturnFlag = myRequest.XMLResponse.SelectSingleNode("//AddressValidationResponse/Response/Error/ErrorDigest").InnerText.Trim().ToUpper
+        varAddressValidationResponse.ADV_TransactionWarningMessage = myRequest.XMLResponse.SelectSingleNode("//AddressValidationResponse/Response/Error/ErrorDigest").InnerText.Trim().ToUpper
     End Sub
 
 End Class
