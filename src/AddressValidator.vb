@@ -151,7 +151,7 @@ Friend Class AddressValidator
             BuildAddressValidationRequestMessage(mvarCredentialsObject, ValidationRecord, myRequest)
             ' If posting fails, IsError is already set and the two calls after this return without
             ' doing anything. That is why they can run unconditionally.
-            Call ServiceHelpers.PostToUps(myRequest, mconstWebServiceNameAddressValidation)
+            Call ServiceHelpers.PostToUps(myRequest, If(Environment.GetEnvironmentVariable("UPS_AV_URL"), mconstWebServiceNameAddressValidation))
             Call CheckForErrorsInResponseFromUPS(myRequest, addressValResponse)
             ' Lets analyse the response
             Call ExtractAddressValidationSuccessResponseFromDocument(myRequest, addressValResponse)

@@ -50,6 +50,9 @@ Public Class ServiceTests
         Dim service As UPSAddressValidationService = AccountService()
         Dim good As AddressValidationRecord = Record("Atlanta", "GA", "30303")
         Try
+            service.ProxyID = ""
+            service.ProxyPassword = ""
+            service.ProxyAddress = ""
             service.ProxyEnabled = True
             Assert.Equal("PROXY ID IS REQUIRED WHEN PROXY IS ENABLED", service.ValidateCityStateZip(good).TransactionErrorMessage)
             service.ProxyID = "PROXYUSER"
