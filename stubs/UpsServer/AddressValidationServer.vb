@@ -100,7 +100,6 @@ Public Class AddressValidationServer
 
         Dim answer = <AddressValidationResponse>
                          <Response>
-                             <ResponseStatusCode>1</ResponseStatusCode>
                              <ResponseStatusDescription>Success</ResponseStatusDescription>
                          </Response>
                      </AddressValidationResponse>
@@ -109,7 +108,6 @@ Public Class AddressValidationServer
             Dim unmatched = parts.Where(Function(part, i) Not choices(0).matches(i))
             answer.<Response>(0).Add(<Error>
                                          <ErrorSeverity>Warning</ErrorSeverity>
-                                         <ErrorCode>10003</ErrorCode>
                                          <ErrorDigest><%= "NO EXACT MATCH, THE BEST CHOICE DIFFERS IN " & String.Join(" AND ", unmatched) %></ErrorDigest>
                                      </Error>)
         End If
@@ -130,7 +128,6 @@ Public Class AddressValidationServer
     Private Function Failure(ByVal code As String, ByVal description As String) As XElement
         Return <AddressValidationResponse>
                    <Response>
-                       <ResponseStatusCode>0</ResponseStatusCode>
                        <ResponseStatusDescription>Failure</ResponseStatusDescription>
                        <Error>
                            <ErrorSeverity>Hard</ErrorSeverity>
