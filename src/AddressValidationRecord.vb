@@ -8,17 +8,10 @@ Imports System.Runtime.InteropServices
     Private mstrPostalCode As String = ""
 
     ''' <summary>
-    ''' Encoding rewrites the stored fields themselves, so a second call encodes again: &amp;
-    ''' becomes &amp;amp;, then &amp;amp;amp;. Checks run in the order city, state, postal code, and
-    ''' only the first failure is reported.
+    ''' The stored fields keep the caller's text, and the request encodes copies of them. Checks
+    ''' run in the order city, state, postal code, and only the first failure is reported.
     ''' </summary>
     Friend Function ValidateAddressRecord(ByRef strErrorMessage As String) As Boolean
-
-
-        ' Encode any embedded <, >, &, ' and " chars first
-        ServiceHelpers.EncodeXmlEntities(mstrCity)
-        ServiceHelpers.EncodeXmlEntities(mstrState)
-        ServiceHelpers.EncodeXmlEntities(mstrPostalCode)
 
         ' Begin field checking
 

@@ -12,15 +12,28 @@ Friend Class AddressValidator
     ''' well-formed document, so the body is built as text.
     ''' </summary>
     Private Sub BuildAddressValidationRequestMessage(ByVal mvarCredentialsObject As UpsLicense, ByVal ValidationRecord As AddressValidationRecord, ByVal myRequest As TransactionContext)
+        ' Encode any embedded <, >, &, ' and " chars in copies, so the account and the record keep
+        ' the text the caller gave and a second call sends the same values.
+        Dim strAccessLicenseNumber As String = mvarCredentialsObject.UPSAccessLicenseNumber
+        Dim strUserID As String = mvarCredentialsObject.UPSUserID
+        Dim strPassword As String = mvarCredentialsObject.UPSPassword
+        Dim strCity As String = ValidationRecord.City
+        Dim strState As String = ValidationRecord.State
+        ServiceHelpers.EncodeXmlEntities(strAccessLicenseNumber)
+        ServiceHelpers.EncodeXmlEntities(strUserID)
+        ServiceHelpers.EncodeXmlEntities(strPassword)
+        ServiceHelpers.EncodeXmlEntities(strCity)
+        ServiceHelpers.EncodeXmlEntities(strState)
+
         ' Add the UPS credentials block that includes credentials.
         ' This should be defined in all requests.
         myRequest.RequestXml.Append("<?xml version=""1.0""?>")
         myRequest.RequestXml.Append("<AccessRequest xml:lang=""en-US""><AccessLicenseNumber>")
-        myRequest.RequestXml.Append(mvarCredentialsObject.UPSAccessLicenseNumber)
+        myRequest.RequestXml.Append(strAccessLicenseNumber)
         myRequest.RequestXml.Append("</AccessLicenseNumber><UserId>")
-        myRequest.RequestXml.Append(mvarCredentialsObject.UPSUserID)
+        myRequest.RequestXml.Append(strUserID)
         myRequest.RequestXml.Append("</UserId><Password>")
-        myRequest.RequestXml.Append(mvarCredentialsObject.UPSPassword)
+        myRequest.RequestXml.Append(strPassword)
         myRequest.RequestXml.Append("</Password></AccessRequest>")
 
         ' Add the address validation request block.
@@ -35,10 +48,9 @@ Friend Class AddressValidator
         myRequest.RequestXml.Append("<RequestAction>AV</RequestAction>")
         myRequest.RequestXml.Append("</Request>")
         myRequest.RequestXml.Append("<Address>")
-        ' City, state and postal code are inserted as given. The record's ValidateAddressRecord runs
-        ' before this.
-        myRequest.RequestXml.Append("<City>" & ValidationRecord.City & "</City>")
-        myRequest.RequestXml.Append("<StateProvinceCode>" & ValidationRecord.State & "</StateProvinceCode>")
+        ' The record's ValidateAddressRecord runs before this, so the postal code is five digits.
+        myRequest.RequestXml.Append("<City>" & strCity & "</City>")
+        myRequest.RequestXml.Append("<StateProvinceCode>" & strState & "</StateProvinceCode>")
         myRequest.RequestXml.Append("<PostalCode>" & ValidationRecord.PostalCode & "</PostalCode>")
         myRequest.RequestXml.Append("</Address>")
 

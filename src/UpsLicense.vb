@@ -13,9 +13,6 @@ Friend Class UpsLicense
     ''' </summary>
     Friend Function Validate(ByRef TransactionErrorMessage As String) As Boolean
         'Validate all the fields
-        ServiceHelpers.EncodeXmlEntities(mvarUPSUserID)
-        ServiceHelpers.EncodeXmlEntities(mvarUPSPassword)
-        ServiceHelpers.EncodeXmlEntities(mvarUPSAccessLicenseNumber)
         'Validate UPSUserID
         If mvarUPSUserID = "" Then
             ' When the caller passes a TransactionContext property ByRef, VB writes this text back

@@ -51,6 +51,15 @@ Public Class ValidationTests
         Assert.Contains("<AccessLicenseNumber>LICENSE</AccessLicenseNumber><UserId>USER</UserId><Password>P&amp;SS</Password>", response.RequestXMLDoc)
         Assert.Contains("<PostalCode>62704</PostalCode>", response.RequestXMLDoc)
         Assert.Contains("<PostalCodeHighEnd>62796</PostalCodeHighEnd>", response.ResponseXMLDoc)
+
+        ' Sent again by the same service, the account and the record go out as the caller gave them.
+        Dim service As UPSAddressValidationService = UnlockedService()
+        Dim record As AddressValidationRecord = ServiceTests.Record("O'Fallon", "IL", "62269")
+        service.ValidateCityStateZip(record)
+        Dim again As AddressValidationResponse = service.ValidateCityStateZip(record)
+        Assert.True(again.TransactionSuccessful)
+        Assert.Contains("<City>O&apos;FALLON</City>", again.RequestXMLDoc)
+        Assert.Equal({"O'FALLON", "P&SS"}, {record.City, service.UPSPassword})
     End Sub
 
     <Fact>
