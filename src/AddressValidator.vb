@@ -119,9 +119,9 @@ Friend Class AddressValidator
 
         If choice.SelectNodes("./Quality").Count <> 0 Then
             ' Rounded to 4 places with banker's rounding, for example 0.987654 becomes 0.9877.
-            ' CDec follows the current culture, and text it cannot parse throws into the caller's
-            ' Catch.
-            validationDetail.ADV_Confidence = Decimal.Round(CDec(choice.SelectSingleNode("./Quality").InnerText.Trim), 4)
+            ' The quality has a decimal point in every culture, and text that cannot be parsed
+            ' throws into the caller's Catch.
+            validationDetail.ADV_Confidence = Decimal.Round(Decimal.Parse(choice.SelectSingleNode("./Quality").InnerText.Trim, Globalization.CultureInfo.InvariantCulture), 4)
         End If
         Return validationDetail
     End Function

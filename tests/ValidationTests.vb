@@ -64,7 +64,15 @@ Public Class ValidationTests
 
     <Fact>
     Public Sub PartialMatchesNeedCorrecting()
-        Dim wrongState As AddressValidationResponse = UnlockedService().ValidateCityStateZip(ServiceTests.Record("Springfield", "MA", "62704"))
+        ' The server's quality has a decimal point, whatever the caller's culture.
+        Dim before As CultureInfo = CultureInfo.CurrentCulture
+        CultureInfo.CurrentCulture = CultureInfo.GetCultureInfo("de-DE")
+        Dim wrongState As AddressValidationResponse
+        Try
+            wrongState = UnlockedService().ValidateCityStateZip(ServiceTests.Record("Springfield", "MA", "62704"))
+        Finally
+            CultureInfo.CurrentCulture = before
+        End Try
         Assert.True(wrongState.TransactionSuccessful)
         Assert.True(wrongState.AddressNeedsCorrectingFlag)
         Assert.Equal("NO EXACT MATCH, THE BEST CHOICE DIFFERS IN STATE", wrongState.TransactionWarningMessage)
