@@ -447,16 +447,16 @@ Friend Module ServiceHelpers
         ' Nothing gives an empty string instead of an exception.
         If IsNothing(strXMLPre) Then Return ""
 
-        'Replace &amp; with &
         'Replace &lt; with <
         'Replace &gt; with >
         'Replace &apos; with '
         'Replace &quot; with "
-        strXMLPost = strXMLPre.Replace("&amp;", "&")
-        strXMLPost = strXMLPost.Replace("&lt;", "<")
+        'Replace &amp; with & last, so "&amp;lt;" becomes "&lt;" and not "<"
+        strXMLPost = strXMLPre.Replace("&lt;", "<")
         strXMLPost = strXMLPost.Replace("&gt;", ">")
         strXMLPost = strXMLPost.Replace("&apos;", "'")
         strXMLPost = strXMLPost.Replace("&quot;", """")
+        strXMLPost = strXMLPost.Replace("&amp;", "&")
 
         DecodeXmlEntities = strXMLPost
 
