@@ -227,13 +227,12 @@ Friend Module ServiceHelpers
                     WebRequestObject.Proxy = WebProxyObject
                 End If
 
-                ' get the response stream object
-                Dim ResponseStreamObject As New StreamReader(WebRequestObject.GetResponse.GetResponseStream)
+                ' get the response stream object, closed at End Using even when LoadXml throws
+                Using ResponseStreamObject As New StreamReader(WebRequestObject.GetResponse.GetResponseStream)
 
-                ' read the response string
-                ADVRecord.XMLResponse.LoadXml(ResponseStreamObject.ReadToEnd())
-                ' Close the response stream object
-                ResponseStreamObject.Close()
+                    ' read the response string
+                    ADVRecord.XMLResponse.LoadXml(ResponseStreamObject.ReadToEnd())
+                End Using
 
             Catch e As Exception
 
@@ -319,13 +318,12 @@ Friend Module ServiceHelpers
                 ' close the request stream object
                 RequestStreamObject.Close()
 
-                ' get the response stream object
-                Dim ResponseStreamObject As New StreamReader(WebRequestObject.GetResponse.GetResponseStream)
+                ' get the response stream object, closed at End Using even when LoadXml throws
+                Using ResponseStreamObject As New StreamReader(WebRequestObject.GetResponse.GetResponseStream)
 
-                ' read the response string
-                ADVRecord.XMLResponse.LoadXml(ResponseStreamObject.ReadToEnd())
-                ' Close the response stream object
-                ResponseStreamObject.Close()
+                    ' read the response string
+                    ADVRecord.XMLResponse.LoadXml(ResponseStreamObject.ReadToEnd())
+                End Using
 
             Catch e As Exception
 
@@ -403,13 +401,12 @@ Friend Module ServiceHelpers
                 ' close the request stream object
                 RequestStreamObject.Close()
 
-                ' get the response stream object
-                Dim ResponseStreamObject As New StreamReader(WebRequestObject.GetResponse.GetResponseStream)
+                ' get the response stream object, closed at End Using even when LoadXml throws
+                Using ResponseStreamObject As New StreamReader(WebRequestObject.GetResponse.GetResponseStream)
 
-                ' read the response string
-                ADVRecord.XMLResponse.LoadXml(ResponseStreamObject.ReadToEnd())
-                ' Close the response stream object
-                ResponseStreamObject.Close()
+                    ' read the response string
+                    ADVRecord.XMLResponse.LoadXml(ResponseStreamObject.ReadToEnd())
+                End Using
 
             Catch e As Exception
 
