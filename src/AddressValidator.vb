@@ -173,7 +173,7 @@ Friend Class AddressValidator
         If myRequest.IsError Then
             ' On validation failures addressValResponse is still Nothing here. This call replaces
             ' it through ByRef.
-            FillErrorResponseFromExceptionInGlobalAddressRateObject(myRequest, addressValResponse)
+            FillErrorResponse(myRequest, addressValResponse)
         Else
             ' Only reached when no step set IsError, so XMLResponse holds the parsed reply.
             addressValResponse.ADV_RequestXML = myRequest.RequestXml.ToString()
@@ -191,7 +191,7 @@ Friend Class AddressValidator
     ''' Starts a fresh response, so no choices or flags from a partial parse survive on the error
     ''' path.
     ''' </summary>
-    Private Sub FillErrorResponseFromExceptionInGlobalAddressRateObject(ByVal myRequest As TransactionContext, ByRef varAddressValidationResponse As AddressValidationResponse)
+    Private Sub FillErrorResponse(ByVal myRequest As TransactionContext, ByRef varAddressValidationResponse As AddressValidationResponse)
         varAddressValidationResponse = New AddressValidationResponse
         varAddressValidationResponse.ADV_RequestXML = myRequest.RequestXml.ToString()
         varAddressValidationResponse.ADV_ResponseXML = myRequest.XMLResponse.OuterXml
