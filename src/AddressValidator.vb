@@ -179,8 +179,8 @@ Friend Class AddressValidator
             addressValResponse.ADV_RequestXML = myRequest.RequestXml.ToString()
             addressValResponse.ADV_ResponseXML = myRequest.XMLResponse.OuterXml
             addressValResponse.ADV_TransactionSuccessful = True
-            ' Check the return flag
-            Call CheckReturnFlagAndAssignConfidence(myRequest, addressValResponse)
+            ' Flag the response when no choice has confidence 1
+            Call CheckConfidenceAndSetNeedsCorrectingFlag(myRequest, addressValResponse)
         End If
 
         Return addressValResponse
@@ -206,7 +206,7 @@ Friend Class AddressValidator
     ''' <param name="myRequest"></param>
     ''' <param name="varAddressValidationResponse"></param>
     ''' <remarks></remarks>
-    Private Sub CheckReturnFlagAndAssignConfidence(ByVal myRequest As TransactionContext, ByVal varAddressValidationResponse As AddressValidationResponse)
+    Private Sub CheckConfidenceAndSetNeedsCorrectingFlag(ByVal myRequest As TransactionContext, ByVal varAddressValidationResponse As AddressValidationResponse)
         If myRequest.IsError Then
             Return
         End If
@@ -255,8 +255,8 @@ Friend Class AddressValidator
         End If
         'if yes check for warning flag
         If myRequest.XMLResponse.SelectNodes("//AddressValidationResponse/Response/Error/ErrorSeverity").Count = 0 OrElse myRequest.XMLResponse.SelectNodes("//AddressValidationResponse/Response/Error/ErrorDigest").Count = 0 Then
-            ' The reply counts as a success at this point. The return flag is set only when both
-            ' ErrorSeverity and ErrorDigest exist and the severity is WARNING.
+            ' The reply counts as a success at this point. The warning message is set only when
+            ' both ErrorSeverity and ErrorDigest exist and the severity is WARNING.
             Return
         End If
         If myRequest.XMLResponse.SelectSingleNode("//AddressValidationResponse/Response/Error/ErrorSeverity").InnerText.Trim().ToUpper() <> "WARNING" Then
